@@ -175,7 +175,7 @@ Public Class Form1Tests
                       "BREAK", "PAGE|50|100", "STRING|100|100|2", "FONT|big|ITALIC|IPAGothic"))
         ' A paper the stand-in printer lacks: 印刷 reads the script and sets the job up, but opens no preview.
         Assert.Null(Press("btnPrint", "B4"))
-        Dim font = GetType(pdpd.Form1).GetField("printFont", Hidden)
+        Dim printFont = Function() CType(GetType(pdpd.Form1).GetField("printFont", Hidden).GetValue(Nothing), Font)
         Dim black = Function(c As Color) c.R < 128 AndAlso c.G < 128
         Dim red = Function(c As Color) c.R > 127 AndAlso c.G < 128
         Dim yellow = Function(c As Color) c.ToArgb() = Color.Yellow.ToArgb()
@@ -190,7 +190,8 @@ Public Class Form1Tests
         Assert.True(box.Left >= 50 AndAlso box.Right <= 152 AndAlso box.Height > 20 AndAlso box.Bottom <= 300)
         Assert.True(floated.Left = box.Left AndAlso floated.Top >= box.Bottom AndAlso floated.Bottom <= 300)
         Assert.True(pitched.Right <= 502 AndAlso pitched.Height > box.Height * 1.5)
-        Assert.Equal({24.0F, FontStyle.Bold, "IPAGothic"}, {font.GetValue(Nothing).Size, font.GetValue(Nothing).Style, font.GetValue(Nothing).Name})
+        Dim font = printFont()
+        Assert.Equal({24.0F, FontStyle.Bold, "IPAGothic"}, {font.Size, font.Style, font.Name})
 
         For Each numbered In {page, DrawPage()}
             ' PAGE prints the page number just as a STRING of it does.
@@ -200,7 +201,8 @@ Public Class Form1Tests
                 Next
             Next
         Next
-        Assert.Equal({12.0F, FontStyle.Italic}, {font.GetValue(Nothing).Size, font.GetValue(Nothing).Style})
+        font = printFont()
+        Assert.Equal({12.0F, FontStyle.Italic}, {font.Size, font.Style})
     End Sub
 
     <Fact>
