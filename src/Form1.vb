@@ -7,7 +7,8 @@ Imports System.Drawing
 Public Class Form1
     ''' <summary>
     ''' One record per non-empty script line. Fields are shared between commands, and only the ones
-    ''' a command uses are filled. red, green and blue start at -1 to mean "not given".
+    ''' a command uses are filled. red, green and blue start at -1 to mean "not given"; a STRING
+    ''' takes 0 for a missing green or blue.
     ''' </summary>
     Private Class PrintDataClass
         Public PrintType As String
@@ -117,7 +118,7 @@ Public Class Form1
                     aaa.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = Integer.Parse(LineParam(2))
+                    aaa.y = CInt(LineParam(2))
                 Else
                     aaa.y = 0
                 End If
@@ -132,14 +133,14 @@ Public Class Form1
                     aaa.red = -1
                 End If
                 If LineParam.Length > 5 AndAlso IsNumeric(LineParam(5)) Then
-                    aaa.green = Integer.Parse(LineParam(5))
+                    aaa.green = CInt(LineParam(5))
                 Else
-                    aaa.green = -1
+                    aaa.green = 0
                 End If
                 If LineParam.Length > 6 AndAlso IsNumeric(LineParam(6)) Then
-                    aaa.blue = Integer.Parse(LineParam(6))
+                    aaa.blue = CInt(LineParam(6))
                 Else
-                    aaa.blue = -1
+                    aaa.blue = 0
                 End If
             ElseIf LineParam(0) = "PAGE" Then
                 aaa.PrintType = "PAGE"
@@ -149,7 +150,7 @@ Public Class Form1
                     aaa.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = Integer.Parse(LineParam(2))
+                    aaa.y = CInt(LineParam(2))
                 Else
                     aaa.y = 0
                 End If
@@ -181,12 +182,12 @@ Public Class Form1
                     aaa.red = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.green = Integer.Parse(LineParam(2))
+                    aaa.green = CInt(LineParam(2))
                 Else
                     aaa.green = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.blue = Integer.Parse(LineParam(3))
+                    aaa.blue = CInt(LineParam(3))
                 Else
                     aaa.blue = 0
                 End If
@@ -199,17 +200,17 @@ Public Class Form1
                     aaa.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = Integer.Parse(LineParam(2))
+                    aaa.y = CInt(LineParam(2))
                 Else
                     aaa.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = Integer.Parse(LineParam(3))
+                    aaa.x2 = CInt(LineParam(3))
                 Else
                     aaa.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = Integer.Parse(LineParam(4))
+                    aaa.y2 = CInt(LineParam(4))
                 Else
                     aaa.y2 = 0
                 End If
@@ -243,17 +244,17 @@ Public Class Form1
                     aaa.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = Integer.Parse(LineParam(2))
+                    aaa.y = CInt(LineParam(2))
                 Else
                     aaa.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = Integer.Parse(LineParam(3))
+                    aaa.x2 = CInt(LineParam(3))
                 Else
                     aaa.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = Integer.Parse(LineParam(4))
+                    aaa.y2 = CInt(LineParam(4))
                 Else
                     aaa.y2 = 0
                 End If
@@ -271,17 +272,17 @@ Public Class Form1
                     aaa.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = Integer.Parse(LineParam(2))
+                    aaa.y = CInt(LineParam(2))
                 Else
                     aaa.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = Integer.Parse(LineParam(3))
+                    aaa.x2 = CInt(LineParam(3))
                 Else
                     aaa.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = Integer.Parse(LineParam(4))
+                    aaa.y2 = CInt(LineParam(4))
                 Else
                     aaa.y2 = 0
                 End If
@@ -291,17 +292,17 @@ Public Class Form1
                     aaa.Style = ""
                 End If
                 If LineParam.Length > 6 AndAlso IsNumeric(LineParam(6)) Then
-                    aaa.x3 = Integer.Parse(LineParam(6))
+                    aaa.x3 = CInt(LineParam(6))
                 Else
                     aaa.x3 = 0
                 End If
                 If LineParam.Length > 7 AndAlso IsNumeric(LineParam(7)) Then
-                    aaa.y3 = Integer.Parse(LineParam(7))
+                    aaa.y3 = CInt(LineParam(7))
                 Else
                     aaa.y3 = 0
                 End If
                 If LineParam.Length > 8 AndAlso IsNumeric(LineParam(8)) Then
-                    aaa.count = Integer.Parse(LineParam(8))
+                    aaa.count = CInt(LineParam(8))
                 Else
                     aaa.count = 0
                 End If
@@ -314,17 +315,17 @@ Public Class Form1
                     aaa.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = Integer.Parse(LineParam(2))
+                    aaa.y = CInt(LineParam(2))
                 Else
                     aaa.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = Integer.Parse(LineParam(3))
+                    aaa.x2 = CInt(LineParam(3))
                 Else
                     aaa.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = Integer.Parse(LineParam(4))
+                    aaa.y2 = CInt(LineParam(4))
                 Else
                     aaa.y2 = 0
                 End If
@@ -332,22 +333,22 @@ Public Class Form1
                 'x,y,x2,y2,ファイル名
                 aaa.PrintType = "IMG"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.x = Integer.Parse(LineParam(1))
+                    aaa.x = CInt(LineParam(1))
                 Else
                     aaa.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = Integer.Parse(LineParam(2))
+                    aaa.y = CInt(LineParam(2))
                 Else
                     aaa.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = Integer.Parse(LineParam(3))
+                    aaa.x2 = CInt(LineParam(3))
                 Else
                     aaa.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = Integer.Parse(LineParam(4))
+                    aaa.y2 = CInt(LineParam(4))
                 Else
                     aaa.y2 = 0
                 End If
@@ -378,10 +379,6 @@ Public Class Form1
         printRunPosition = 0
         '印刷する用紙サイズの設定
         FloatTop = 0
-        ' FloatRight and FloatBottom are read before the chosen paper size is applied below, so
-        ' they reflect the printer's default paper, not the size chosen in cmbPaperSize.
-        FloatRight = pd.DefaultPageSettings.Bounds.Right
-        FloatBottom = pd.DefaultPageSettings.Bounds.Bottom
         FloatLeft = 0
         FloatPitch = 1.2
 
@@ -418,6 +415,10 @@ Public Class Form1
                 f = True
             End If
         Next
+        ' FloatRight and FloatBottom are the edges of the chosen paper, or of the printer's
+        ' default paper when it lacks the chosen one.
+        FloatRight = pd.DefaultPageSettings.Bounds.Right
+        FloatBottom = pd.DefaultPageSettings.Bounds.Bottom
 
         If f Then
             Dim ppd As New PrintPreviewDialog
@@ -467,8 +468,8 @@ Public Class Form1
                 x_max = e.PageSettings.PrintableArea.Width - e.PageSettings.Margins.Left - e.PageSettings.Margins.Right
                 'フロート調整
                 If x_max > FloatRight Then
-                    ' This keeps STRING text inside FloatRight, the right edge of the default page
-                    ' bounds taken in PrintMain.
+                    ' This keeps STRING text inside FloatRight, the right edge of the chosen paper
+                    ' taken in PrintMain.
                     x_max = FloatRight
                 End If
 

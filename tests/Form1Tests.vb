@@ -121,10 +121,10 @@ Public Class Form1Tests
     <Fact>
     Public Sub Print_ReadsShiftJisScriptIntoRecordsAndPreviewsItsPages()
         Choose(Script("STRING|10|10|日本語の見出し", "", "COLOR|255|0|0", "LINE|0|100|800|100",
-                      "LINELOOP|0|200|800|200||0|20|3", "UNKNOWN|1|2", "BREAK", "COLOR|0|0|255", "DRAWBOX|100|100|200|150"))
+                      "LINELOOP|0|200|800|200||0|20|3", "UNKNOWN|1|2", "BREAK", "COLOR|0|0|255", "DRAWBOX|100|100|200|150", "LINE|0|300.4|799.6|300"))
         Dim pages = Press("btnPrint")
 
-        Assert.Equal(8, Records().Count)
+        Assert.Equal(9, Records().Count)
         Assert.Equal("日本語の見出し", Records()(0).PrintString)
         Assert.Null(Records()(4).PrintType)
         Assert.Equal(2, pages.Length)
@@ -135,6 +135,9 @@ Public Class Form1Tests
         AssertColour(Color.Blue, pages(1), 150, 125)
         AssertColour(Color.White, pages(1), 200, 125)
         AssertColour(Color.White, pages(1), 150, 150)
+        ' Decimal fields are rounded.
+        AssertColour(Color.Blue, pages(1), 799, 300)
+        AssertColour(Color.White, pages(1), 400, 301)
     End Sub
 
     <Fact>
@@ -169,7 +172,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub TextCommands_PlaceWrapAndStyleTheirText()
-        Choose(Script("COLOR|0|0|0", "STRING|50|50|Hello pdpd|255|255|0", "PAGE|50|100", "STRING|100|100|1",
+        Choose(Script("COLOR|0|0|0", "STRING|50|50|Hello pdpd|255|255|0", "PAGE|50|100", "STRING|100|100|1", "STRING|50|150|Hello pdpd|255",
                       "FLOATBOX|50|200|150|300|aaaa bbbb cccc dddd", "COLOR|255|0|0", "FLOATSTRING|eeee ffff gggg hhhh iiii jjjj kkkk llll mmmm nnnn oooo pppp",
                       "PITCH|3", "FLOATBOX|400|200|500|1000|aaaa bbbb cccc dddd", "FONT|24|BOLD|IPAGothic",
                       "BREAK", "PAGE|50|100", "STRING|100|100|2", "FONT|big|ITALIC|IPAGothic"))
@@ -183,6 +186,8 @@ Public Class Form1Tests
         Dim page = DrawPage()
         Assert.Equal(New Point(50, 50), Ink(page, New Rectangle(0, 40, 400, 40), yellow).Location)
         Assert.True(Ink(page, New Rectangle(0, 90, 400, 40), yellow).IsEmpty)
+        ' Green and blue left out are 0.
+        Assert.Equal(New Point(50, 150), Ink(page, New Rectangle(0, 140, 400, 40), Function(c) c.ToArgb() = Color.Red.ToArgb()).Location)
         Dim box = Ink(page, New Rectangle(0, 190, 350, 200), black)
         Dim floated = Ink(page, New Rectangle(0, 190, 350, 200), red)
         Dim pitched = Ink(page, New Rectangle(350, 190, 300, 200))
@@ -230,12 +235,20 @@ Public Class Form1Tests
         Choose(Script("STRING|x", "LINELOOP|1|2|3|4||x", "FONT|big", "PITCH", "COLOR|255", "IMG"))
         Assert.Null(Press("btnPrint", "B4"))
         Dim r = Records()
-        Assert.Equal({0, 0, "", -1, -1, -1}, {r(0).x, r(0).y, r(0).PrintString, r(0).red, r(0).green, r(0).blue})
+        Assert.Equal({0, 0, "", -1, 0, 0}, {r(0).x, r(0).y, r(0).PrintString, r(0).red, r(0).green, r(0).blue})
         Assert.Equal({"", 0, 0, 0}, {r(1).Style, r(1).x3, r(1).y3, r(1).count})
         Assert.Equal({"12", "", ""}, {r(2).Size, r(2).Style, r(2).Font})
         Assert.Equal("1.2", r(3).PrintString)
         Assert.Equal({255, 0, 0}, {r(4).red, r(4).green, r(4).blue})
         Assert.Null(r(5).PrintString)
+    End Sub
+
+    <Fact>
+    Public Sub Print_WrapsStringsInsideTheChosenPaper()
+        Choose(Script("STRING|0|700|" & New String("a"c, 4000)))
+        Assert.NotNull(Press("btnPrint", "A5"))
+        Dim text = Ink(DrawPage(), New Rectangle(0, 0, 827, 1169))
+        Assert.True(text.Right <= 585 AndAlso text.Bottom <= 827)
     End Sub
 
     <Fact>
