@@ -428,7 +428,9 @@ Public Class Form1
             ' pd_PrintPage resets its shared state at the end of each job, so both passes start
             ' from record 0.
             ppd.ShowDialog()
+            ppd.Dispose()
         End If
+        pd.Dispose()
     End Sub
 
     Private Shared Sub pd_PrintPage(ByVal sender As Object, _
@@ -482,6 +484,7 @@ Public Class Form1
                 ' means no background. The new brush replaces the shared backgroundBrush for later
                 ' STRING records too.
                 If PrintData(I).red >= 0 Then
+                    backgroundBrush.Dispose()
                     backgroundBrush = New SolidBrush(Color.FromArgb(255, _
                         PrintData(I).red, _
                         PrintData(I).green, _
@@ -523,6 +526,7 @@ Public Class Form1
 
             ElseIf PrintData(I).printtype = "COLOR" Then
                 '色を変える場合の処理
+                printBrush.Dispose()
                 printBrush = New SolidBrush(Color.FromArgb(255, _
                 PrintData(I).red, _
                 PrintData(I).green, _
@@ -530,6 +534,7 @@ Public Class Form1
 
                 ' COLOR changes both the text and box fill (printBrush) and the line colour
                 ' (DrawPen). Missing fields default to 0, which gives black.
+                DrawPen.Dispose()
                 DrawPen = New Pen(Color.FromArgb(255, _
                 PrintData(I).red, _
                 PrintData(I).green, _
@@ -632,6 +637,7 @@ Public Class Form1
                     End If
 
                     e.Graphics.DrawImage(imgp, x, y, width, height)
+                    imgp.Dispose()
 
                 End If
             End If
