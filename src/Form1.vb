@@ -92,7 +92,7 @@ Public Class Form1
         Dim sr2 As New System.IO.StringReader(contents)
         PrintData.Clear()
         Dim NextLine As String
-        Dim aaa As PrintDataClass
+        Dim LineData As PrintDataClass
 
         While sr2.Peek() > -1
             NextLine = sr2.ReadLine
@@ -105,260 +105,260 @@ Public Class Form1
             ' including case.
             Dim LineParam() As String = NextLine.Split(Chr(9))
 
-            aaa = New PrintDataClass
-            aaa.red = -1
-            aaa.green = -1
-            aaa.blue = -1
+            LineData = New PrintDataClass
+            LineData.red = -1
+            LineData.green = -1
+            LineData.blue = -1
 
             If LineParam(0) = "STRING" Then
-                aaa.PrintType = "STRING"
+                LineData.PrintType = "STRING"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.x = LineParam(1)
+                    LineData.x = LineParam(1)
                 Else
-                    aaa.x = 0
+                    LineData.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = CInt(LineParam(2))
+                    LineData.y = CInt(LineParam(2))
                 Else
-                    aaa.y = 0
+                    LineData.y = 0
                 End If
                 If LineParam.Length > 3 Then
-                    aaa.PrintString = LineParam(3)
+                    LineData.PrintString = LineParam(3)
                 Else
-                    aaa.PrintString = ""
+                    LineData.PrintString = ""
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.red = LineParam(4)
+                    LineData.red = LineParam(4)
                 Else
-                    aaa.red = -1
+                    LineData.red = -1
                 End If
                 If LineParam.Length > 5 AndAlso IsNumeric(LineParam(5)) Then
-                    aaa.green = CInt(LineParam(5))
+                    LineData.green = CInt(LineParam(5))
                 Else
-                    aaa.green = 0
+                    LineData.green = 0
                 End If
                 If LineParam.Length > 6 AndAlso IsNumeric(LineParam(6)) Then
-                    aaa.blue = CInt(LineParam(6))
+                    LineData.blue = CInt(LineParam(6))
                 Else
-                    aaa.blue = 0
+                    LineData.blue = 0
                 End If
             ElseIf LineParam(0) = "PAGE" Then
-                aaa.PrintType = "PAGE"
+                LineData.PrintType = "PAGE"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.x = LineParam(1)
+                    LineData.x = LineParam(1)
                 Else
-                    aaa.x = 0
+                    LineData.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = CInt(LineParam(2))
+                    LineData.y = CInt(LineParam(2))
                 Else
-                    aaa.y = 0
+                    LineData.y = 0
                 End If
             ElseIf LineParam(0) = "BREAK" Then
-                aaa.PrintType = "BREAK"
+                LineData.PrintType = "BREAK"
             ElseIf LineParam(0) = "FONT" Then
                 ',フォント名、大きさ、太字
-                aaa.PrintType = "FONT"
+                LineData.PrintType = "FONT"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.Size = LineParam(1)
+                    LineData.Size = LineParam(1)
                 Else
-                    aaa.Size = "12"
+                    LineData.Size = "12"
                 End If
                 If LineParam.Length > 2 Then
-                    aaa.Style = LineParam(2)
+                    LineData.Style = LineParam(2)
                 Else
-                    aaa.Style = ""
+                    LineData.Style = ""
                 End If
                 If LineParam.Length > 3 Then
-                    aaa.Font = LineParam(3)
+                    LineData.Font = LineParam(3)
                 Else
-                    aaa.Font = ""
+                    LineData.Font = ""
                 End If
             ElseIf LineParam(0) = "COLOR" Then
-                aaa.PrintType = "COLOR"
+                LineData.PrintType = "COLOR"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.red = LineParam(1)
+                    LineData.red = LineParam(1)
                 Else
-                    aaa.red = 0
+                    LineData.red = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.green = CInt(LineParam(2))
+                    LineData.green = CInt(LineParam(2))
                 Else
-                    aaa.green = 0
+                    LineData.green = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.blue = CInt(LineParam(3))
+                    LineData.blue = CInt(LineParam(3))
                 Else
-                    aaa.blue = 0
+                    LineData.blue = 0
                 End If
             ElseIf LineParam(0) = "FLOATBOX" Then
                 'フロート印刷ボックスを設定
-                aaa.PrintType = "FLOATBOX"
+                LineData.PrintType = "FLOATBOX"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.x = LineParam(1)
+                    LineData.x = LineParam(1)
                 Else
-                    aaa.x = 0
+                    LineData.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = CInt(LineParam(2))
+                    LineData.y = CInt(LineParam(2))
                 Else
-                    aaa.y = 0
+                    LineData.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = CInt(LineParam(3))
+                    LineData.x2 = CInt(LineParam(3))
                 Else
-                    aaa.x2 = 0
+                    LineData.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = CInt(LineParam(4))
+                    LineData.y2 = CInt(LineParam(4))
                 Else
-                    aaa.y2 = 0
+                    LineData.y2 = 0
                 End If
                 If LineParam.Length > 5 Then
-                    aaa.PrintString = LineParam(5)
+                    LineData.PrintString = LineParam(5)
                 Else
-                    aaa.PrintString = ""
+                    LineData.PrintString = ""
                 End If
             ElseIf LineParam(0) = "FLOATSTRING" Then
-                aaa.PrintType = "FLOATSTRING"
+                LineData.PrintType = "FLOATSTRING"
                 If LineParam.Length > 1 Then
-                    aaa.PrintString = LineParam(1)
+                    LineData.PrintString = LineParam(1)
                 Else
-                    aaa.PrintString = ""
+                    LineData.PrintString = ""
                 End If
             ElseIf LineParam(0) = "PITCH" Then
-                aaa.PrintType = "PITCH"
+                LineData.PrintType = "PITCH"
                 'フロートピッチ行数の設定
                 'フロートピッチ変更の場合、１行分を消費する
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.PrintString = LineParam(1)
+                    LineData.PrintString = LineParam(1)
                 Else
-                    aaa.PrintString = "1.2"
+                    LineData.PrintString = "1.2"
                 End If
             ElseIf LineParam(0) = "LINE" Then
                 'ラインの描画
-                aaa.PrintType = "LINE"
+                LineData.PrintType = "LINE"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.x = LineParam(1)
+                    LineData.x = LineParam(1)
                 Else
-                    aaa.x = 0
+                    LineData.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = CInt(LineParam(2))
+                    LineData.y = CInt(LineParam(2))
                 Else
-                    aaa.y = 0
+                    LineData.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = CInt(LineParam(3))
+                    LineData.x2 = CInt(LineParam(3))
                 Else
-                    aaa.x2 = 0
+                    LineData.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = CInt(LineParam(4))
+                    LineData.y2 = CInt(LineParam(4))
                 Else
-                    aaa.y2 = 0
+                    LineData.y2 = 0
                 End If
                 If LineParam.Length > 5 Then
-                    aaa.Style = LineParam(5)
+                    LineData.Style = LineParam(5)
                 Else
-                    aaa.Style = ""
+                    LineData.Style = ""
                 End If
             ElseIf LineParam(0) = "LINELOOP" Then
-                aaa.PrintType = "LINELOOP"
+                LineData.PrintType = "LINELOOP"
                 'ラインの描画
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.x = LineParam(1)
+                    LineData.x = LineParam(1)
                 Else
-                    aaa.x = 0
+                    LineData.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = CInt(LineParam(2))
+                    LineData.y = CInt(LineParam(2))
                 Else
-                    aaa.y = 0
+                    LineData.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = CInt(LineParam(3))
+                    LineData.x2 = CInt(LineParam(3))
                 Else
-                    aaa.x2 = 0
+                    LineData.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = CInt(LineParam(4))
+                    LineData.y2 = CInt(LineParam(4))
                 Else
-                    aaa.y2 = 0
+                    LineData.y2 = 0
                 End If
                 If LineParam.Length > 5 Then
-                    aaa.Style = LineParam(5)
+                    LineData.Style = LineParam(5)
                 Else
-                    aaa.Style = ""
+                    LineData.Style = ""
                 End If
                 If LineParam.Length > 6 AndAlso IsNumeric(LineParam(6)) Then
-                    aaa.x3 = CInt(LineParam(6))
+                    LineData.x3 = CInt(LineParam(6))
                 Else
-                    aaa.x3 = 0
+                    LineData.x3 = 0
                 End If
                 If LineParam.Length > 7 AndAlso IsNumeric(LineParam(7)) Then
-                    aaa.y3 = CInt(LineParam(7))
+                    LineData.y3 = CInt(LineParam(7))
                 Else
-                    aaa.y3 = 0
+                    LineData.y3 = 0
                 End If
                 If LineParam.Length > 8 AndAlso IsNumeric(LineParam(8)) Then
-                    aaa.count = CInt(LineParam(8))
+                    LineData.count = CInt(LineParam(8))
                 Else
-                    aaa.count = 0
+                    LineData.count = 0
                 End If
             ElseIf LineParam(0) = "DRAWBOX" Then
                 ',x,y,x2,y2,塗りつぶし色(R,G,B)
-                aaa.PrintType = "DRAWBOX"
+                LineData.PrintType = "DRAWBOX"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.x = LineParam(1)
+                    LineData.x = LineParam(1)
                 Else
-                    aaa.x = 0
+                    LineData.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = CInt(LineParam(2))
+                    LineData.y = CInt(LineParam(2))
                 Else
-                    aaa.y = 0
+                    LineData.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = CInt(LineParam(3))
+                    LineData.x2 = CInt(LineParam(3))
                 Else
-                    aaa.x2 = 0
+                    LineData.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = CInt(LineParam(4))
+                    LineData.y2 = CInt(LineParam(4))
                 Else
-                    aaa.y2 = 0
+                    LineData.y2 = 0
                 End If
             ElseIf LineParam(0) = "IMG" Then
                 'x,y,x2,y2,ファイル名
-                aaa.PrintType = "IMG"
+                LineData.PrintType = "IMG"
                 If LineParam.Length > 1 AndAlso IsNumeric(LineParam(1)) Then
-                    aaa.x = CInt(LineParam(1))
+                    LineData.x = CInt(LineParam(1))
                 Else
-                    aaa.x = 0
+                    LineData.x = 0
                 End If
                 If LineParam.Length > 2 AndAlso IsNumeric(LineParam(2)) Then
-                    aaa.y = CInt(LineParam(2))
+                    LineData.y = CInt(LineParam(2))
                 Else
-                    aaa.y = 0
+                    LineData.y = 0
                 End If
                 If LineParam.Length > 3 AndAlso IsNumeric(LineParam(3)) Then
-                    aaa.x2 = CInt(LineParam(3))
+                    LineData.x2 = CInt(LineParam(3))
                 Else
-                    aaa.x2 = 0
+                    LineData.x2 = 0
                 End If
                 If LineParam.Length > 4 AndAlso IsNumeric(LineParam(4)) Then
-                    aaa.y2 = CInt(LineParam(4))
+                    LineData.y2 = CInt(LineParam(4))
                 Else
-                    aaa.y2 = 0
+                    LineData.y2 = 0
                 End If
                 If LineParam.Length > 5 Then
-                    aaa.PrintString = LineParam(5)
+                    LineData.PrintString = LineParam(5)
                 End If
             End If
             ' A line whose first field matches no command is still added, with PrintType Nothing.
             ' Printing skips it, but it consumes a record.
-            PrintData.Add(aaa)
+            PrintData.Add(LineData)
         End While
         PrintMain()
     End Sub
