@@ -515,11 +515,11 @@ Public Class Form1
                 '20090708 strStyleは"BOLD"か""
                 Dim ff As FontStyle = FontStyle.Regular
                 ' Only "BOLD" and "ITALIC" change the style; any other text stays Regular.
-                If PrintData(I).Style.ToString = "" Then
+                If PrintData(I).Style = "" Then
                     ff = FontStyle.Regular
-                ElseIf PrintData(I).Style.ToString = "BOLD" Then
+                ElseIf PrintData(I).Style = "BOLD" Then
                     ff = FontStyle.Bold
-                ElseIf PrintData(I).Style.ToString = "ITALIC" Then
+                ElseIf PrintData(I).Style = "ITALIC" Then
                     ff = FontStyle.Italic
                 End If
                 printFont = New Font(PrintData(I).Font.ToString, PrintData(I).Size, ff)
@@ -538,7 +538,7 @@ Public Class Form1
                 DrawPen = New Pen(Color.FromArgb(255, _
                 PrintData(I).red, _
                 PrintData(I).green, _
-                PrintData(I).blue), CInt(1))
+                PrintData(I).blue), 1)
 
             ElseIf PrintData(I).printtype = "BREAK" Then
                 e.HasMorePages = True
