@@ -39,10 +39,10 @@ Public Class Form1
     Private Shared PrintStartPos As Integer
     Private Shared printingPosition As Integer 'その行のどこまで印刷したか
     Private Shared printRunPosition As Integer '何行目を処理中か
-    Private Shared printBrush As New SolidBrush(Color.FromArgb(255, 0, 0, 0))
+    Private Shared printBrush As New SolidBrush(Color.Black)
 
-    Private Shared backgroundBrush As New SolidBrush(Color.FromArgb(255, 0, 0, 0))
-    Private Shared DrawPen As New Pen(Color.FromArgb(255, 0, 0, 0), 1)
+    Private Shared backgroundBrush As New SolidBrush(Color.Black)
+    Private Shared DrawPen As New Pen(Color.Black, 1)
 
     '直接指定印刷（全体）
     Private Shared filename As String
@@ -103,7 +103,7 @@ Public Class Form1
 
             ' Fields are tab-separated. Field 0 is the command name and must match exactly,
             ' including case.
-            Dim LineParam() As String = NextLine.Split(Chr(9))
+            Dim LineParam() As String = NextLine.Split(ControlChars.Tab)
 
             LineData = New PrintDataClass
             LineData.red = -1
