@@ -745,8 +745,8 @@ Public Class Form1
 
 
         If Not isCR Then
-            ' With isCR False the caller's y is restored, so later output does not move. All
-            ' callers shown pass True.
+            ' With isCR False the caller's y is restored, so later output does not move. The
+            ' calls in this class pass True.
             y = y_tmp
         End If
 
